@@ -36,7 +36,7 @@ Public Class Authentication
     Private Function ValidateDBLogin(ByVal Username As String,
             ByVal Password As String) As Boolean
 
-        Dim objConnection As New System.Data.SqlClient.SqlConnection("Your connection string here")
+        Dim objConnection As New System.Data.SqlClient.SqlConnection(System.Configuration.ConfigurationManager.AppSettings("ConnectionString"))
         Dim strSelect As String = "SELECT Password "
         strSelect &= "FROM Users "
         strSelect &= "WHERE Username = @Username "

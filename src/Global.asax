@@ -1,0 +1,1 @@
+<%@ Application Language="C#" Inherits="CustomAuthenticationDemo2003.Global" %>
