@@ -7,11 +7,7 @@ Public Class Browser
     Public ReadOnly Cookies As New CookieContainer
     Public Url As Uri
     Public Page As String
-    Private ReadOnly Client As HttpClient
-
-    Public Sub New()
-        Client = New HttpClient(New HttpClientHandler With {.CookieContainer = Cookies})
-    End Sub
+    Private ReadOnly Client As New HttpClient(New HttpClientHandler With {.CookieContainer = Cookies})
 
     Public Function Open(ByVal Path As String) As String
         Return Load(Client.GetAsync(New Uri(Site, Path)).Result)
