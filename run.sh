@@ -13,7 +13,12 @@ slapadd -f stubs/slapd.conf -l stubs/users.ldif
 slapd -f stubs/slapd.conf -h ldap://localhost:389/
 mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe src/Users.sql stubs/users.tsv > run/sqlserver.log 2>&1 &
 echo $! > run/sqlserver.pid
-fastcgi-mono-server4 /applications=/:"$PWD/src/" /socket=tcp:127.0.0.1:9000 > run/fastcgi.log 2>&1 &
+# Mono's directory client may throw on its reader thread when a finalizer closes a connection: this copy
+# of the FastCGI server keeps the legacy policy, under which that thread ends and the server goes on.
+cp /usr/lib/mono/4.5/fastcgi-mono-server4.exe run/
+sed 's|</configuration>|<runtime><legacyUnhandledExceptionPolicy enabled="1"/></runtime>&|' \
+  /usr/lib/mono/4.5/fastcgi-mono-server4.exe.config > run/fastcgi-mono-server4.exe.config
+mono run/fastcgi-mono-server4.exe /applications=/:"$PWD/src/" /socket=tcp:127.0.0.1:9000 > run/fastcgi.log 2>&1 &
 echo $! > run/fastcgi.pid
 cat > run/nginx.conf <<EOF
 pid nginx.pid;

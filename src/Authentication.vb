@@ -22,10 +22,12 @@ Public Class Authentication
                 bReturn = ValidateHardCodedLogin(Username, Password)
             Case LoginMode.Windows
 
-                ' If a domain was given, validate the user against that domain
+                ' If the site's domain (the Domain setting) was given, validate the user against that domain
                 If Username.IndexOf("\") > 0 Then
                     Dim UserDetails() As String = Username.Split("\"c)
-                    bReturn = ValidateActiveDirectoryLogin(UserDetails(0), UserDetails(1), Password)
+                    If String.Compare(UserDetails(0), System.Configuration.ConfigurationManager.AppSettings("Domain"), True) = 0 Then
+                        bReturn = ValidateActiveDirectoryLogin(UserDetails(0), UserDetails(1), Password)
+                    End If
                 Else
                 End If
         End Select
@@ -69,6 +71,8 @@ Public Class Authentication
             ByVal Username As String,
             ByVal Password As String) As Boolean
 
+        ' A bind without a password is anonymous and proves nothing
+        If Password = "" Then Return False
         Dim Success As Boolean = False
         Dim Entry As New System.DirectoryServices.DirectoryEntry("LDAP://" & Domain, Username, Password)
         Dim Searcher As New System.DirectoryServices.DirectorySearcher(Entry)

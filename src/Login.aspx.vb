@@ -76,6 +76,8 @@ Public Class Login
 
             ' Set Session variable Validated = True
             Session("VALIDATED") = True
+            ' and keep the user's name where the browser can't change it
+            Session("USERNAME") = Username
 
             Response.Redirect(RedirectPage)
 

@@ -40,7 +40,11 @@ Public Class MyBasePage
     Public Overloads Function GetQueryString(ByVal Key As String, _
             ByVal DefaultValue As Integer) As Integer
 
-        Return CType(SelectQueryStringValue(Key, DefaultValue), Integer)
+        Try
+            Return CType(SelectQueryStringValue(Key, DefaultValue), Integer)
+        Catch
+            Return DefaultValue
+        End Try
 
     End Function
 
@@ -54,14 +58,22 @@ Public Class MyBasePage
     Public Overloads Function GetQueryString(ByVal Key As String, _
         ByVal DefaultValue As Boolean) As Boolean
 
-        Return CType(SelectQueryStringValue(Key, DefaultValue), Boolean)
+        Try
+            Return CType(SelectQueryStringValue(Key, DefaultValue), Boolean)
+        Catch
+            Return DefaultValue
+        End Try
 
     End Function
 
     Public Overloads Function GetQueryString(ByVal Key As String, _
             ByVal DefaultValue As DateTime) As DateTime
 
-        Return CType(SelectQueryStringValue(Key, DefaultValue), DateTime)
+        Try
+            Return CType(SelectQueryStringValue(Key, DefaultValue), DateTime)
+        Catch
+            Return DefaultValue
+        End Try
 
     End Function
 
@@ -83,7 +95,7 @@ Public Class MyBasePage
 
             cookie = Request.Cookies("SECURITY")
             If Not cookie Is Nothing Then
-                strValue = cookie.Values("USERNAME")
+                strValue = CType(Session("USERNAME"), String)
             Else
             End If
 

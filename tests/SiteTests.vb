@@ -19,8 +19,10 @@ Public Class SiteTests
 
     <Theory>
     <InlineData(User, "wrong")>
+    <InlineData(User, "")>
     <InlineData("uid=woof", "growl")>
-    Public Sub AWrongPasswordOrNoDomainStaysOnLoginWithTheMessage(ByVal Username As String, ByVal Password As String)
+    <InlineData("127.0.0.1\uid=woof", "growl")>
+    Public Sub AWrongPasswordOrDomainStaysOnLoginWithTheMessage(ByVal Username As String, ByVal Password As String)
         SignIn("", Username, Password)
         Assert.Equal("/Login.aspx", Browser.Url.AbsolutePath)
         Assert.Contains("<span id=""lblFailed"">Sign-in failed", Browser.Page)
@@ -54,10 +56,12 @@ Public Class SiteTests
     End Sub
 
     <Fact>
-    Public Sub TheCookieWithoutASignedInSessionIsNoSignIn()
+    Public Sub TheCookieNeitherSignsInNorNamesTheUser()
         SignIn("", User, "growl")
         Dim Stranger As New Browser
         Stranger.Cookies.Add(Browser.Cookies.GetCookies(Browser.Site)("SECURITY"))
         Assert.Contains("id=""btnLogin""", Stranger.Open("Users.aspx"))
+        Browser.Cookies.GetCookies(Browser.Site)("SECURITY").Value = "USERNAME=localhost\uid=other"
+        Assert.StartsWith("Hello " & User & ",", Browser.Open("Users.aspx"))
     End Sub
 End Class
