@@ -5,11 +5,11 @@ Public Class MyBasePage
 
     Public Function ValidateLogin(ByVal ForceLogin As Boolean) As Boolean
 
-        Dim c As HttpCookie
+        Dim cookie As HttpCookie
         Dim status As Boolean
 
-        c = Request.Cookies("SECURITY")
-        If Not c Is Nothing Then
+        cookie = Request.Cookies("SECURITY")
+        If Not cookie Is Nothing Then
             status = CType(Session("VALIDATED"), Boolean)
         End If
 
