@@ -79,12 +79,12 @@ Public Class MyBasePage
 
     Private Function SelectQueryStringValue(ByVal Key As String, _
         ByVal DefaultObject As Object) As Object
-        Dim o As String = Request.QueryString(Key)
+        Dim strValue As String = Request.QueryString(Key)
         ' Assume none value objects are always null
-        If o Is Nothing Then
+        If strValue Is Nothing Then
             Return DefaultObject
         Else
-            Return o
+            Return strValue
         End If
     End Function
 
